@@ -410,8 +410,7 @@ Public Class frmRandomLandscape
 
     Try
 
-      Dim WSF As Type = System.Type.GetTypeFromProgID("esriDataSourcesGDB.FileGDBWorkspaceFactory")
-      Dim WSFACT As IWorkspaceFactory = CType(Activator.CreateInstance(WSF), IWorkspaceFactory)
+      Dim WSFACT As IWorkspaceFactory = CType(CreateObject("esriDataSourcesGDB.FileGDBWorkspaceFactory"), IWorkspaceFactory)
 
       ' ".gdb" is appended to DBName. If Create fails, for example because the geodatabase already
       ' exists, Nothing is returned.
