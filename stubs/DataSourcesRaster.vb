@@ -190,7 +190,7 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
     ' into its folder as Name.asc and Name.csv.
     Public Function SaveAs(ByVal Name As String, ByVal Location As IWorkspace, ByVal Format As String) As IDataset Implements ISaveAs.SaveAs
       Dim WS As Workspace = CType(Location, Workspace)
-      Dim DS As New RasterDataset(Name, WS, Band.Copy)
+      Dim DS As New RasterDataset(Name, Band.Copy)
       WS.Add(DS)
       DS.Band.Grid.WriteAsc(DS.FilePath(".asc"))
       If DS.Band.Table IsNot Nothing Then DS.Band.Table.WriteCsv(DS.FilePath(".csv"))
@@ -200,25 +200,23 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
   End Class
 
   Public Class RasterDataset
-    Implements IRasterDataset, IDataset
+    Inherits Dataset
+    Implements IRasterDataset
 
-    Private ReadOnly _Name As String
-    Private _WS As Workspace
     Friend ReadOnly Band As RasterBand
 
-    Friend Sub New(ByVal Name As String, ByVal WS As Workspace, ByVal B As RasterBand)
-      _Name = Name
-      _WS = WS
+    Friend Sub New(ByVal Name As String, ByVal B As RasterBand)
+      MyBase.New(Name)
       Band = B
     End Sub
 
     Friend Function FilePath(ByVal Extension As String) As String
-      Return Path.Combine(_WS.Folder, _Name & Extension)
+      Return Path.Combine(Workspace.Folder, BrowseName & Extension)
     End Function
 
     Public ReadOnly Property CompleteName As String Implements IRasterDataset.CompleteName
       Get
-        Return _Name
+        Return BrowseName
       End Get
     End Property
 
@@ -227,21 +225,10 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
       Return New Raster(Band)
     End Function
 
-    Public ReadOnly Property BrowseName As String Implements IDataset.BrowseName
-      Get
-        Return _Name
-      End Get
-    End Property
-
-    Public Function CanDelete() As Boolean Implements IDataset.CanDelete
-      Return _WS IsNot Nothing
-    End Function
-
-    Public Sub Delete() Implements IDataset.Delete
+    Public Overrides Sub Delete()
       File.Delete(FilePath(".asc"))
       File.Delete(FilePath(".csv"))
-      _WS.Remove(Me)
-      _WS = Nothing
+      MyBase.Delete()
     End Sub
 
   End Class

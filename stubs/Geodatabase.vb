@@ -34,45 +34,12 @@ Namespace ESRI.ArcGIS.Geodatabase
   Public Class Field
     Implements IField, IFieldEdit
 
-    Private _Name As String = ""
-    Private _Type As esriFieldType = esriFieldType.esriFieldTypeString
-    Private _Length As Integer = 0
-
-    Public ReadOnly Property Name As String Implements IField.Name
-      Get
-        Return _Name
-      End Get
-    End Property
-
-    Public ReadOnly Property Type As esriFieldType Implements IField.Type
-      Get
-        Return _Type
-      End Get
-    End Property
-
-    Private WriteOnly Property EditName As String Implements IFieldEdit.Name
-      Set(value As String)
-        _Name = value
-      End Set
-    End Property
-
-    Private WriteOnly Property EditType As esriFieldType Implements IFieldEdit.Type
-      Set(value As esriFieldType)
-        _Type = value
-      End Set
-    End Property
-
-    Private WriteOnly Property EditLength As Integer Implements IFieldEdit.Length
-      Set(value As Integer)
-        _Length = value
-      End Set
-    End Property
+    Public Property Name As String = "" Implements IField.Name, IFieldEdit.Name
+    Public Property Type As esriFieldType = esriFieldType.esriFieldTypeString Implements IField.Type, IFieldEdit.Type
+    Public Property Length As Integer = 0 Implements IFieldEdit.Length
 
     Friend Shared Function Make(ByVal Name As String, ByVal Type As esriFieldType) As IField
-      Dim F As New Field
-      F._Name = Name
-      F._Type = Type
-      Return F
+      Return New Field With {.Name = Name, .Type = Type}
     End Function
 
   End Class
@@ -216,38 +183,71 @@ Namespace ESRI.ArcGIS.Geodatabase
 
   End Class
 
-  Friend Class Cursor
-    Implements ICursor
+  ' Walks a snapshot of rows, as a cursor, or of datasets.
+  Friend Class Snapshot(Of T)
+    Implements ICursor, IEnumDataset
 
-    Private ReadOnly _Rows As List(Of Row)
-    Private _Pos As Integer = 0
+    Private ReadOnly _Items As Queue(Of T)
 
-    Friend Sub New(ByVal Rows As List(Of Row))
-      _Rows = Rows
+    Friend Sub New(ByVal Items As List(Of T))
+      _Items = New Queue(Of T)(Items)
     End Sub
 
-    Public Function NextRow() As IRow Implements ICursor.NextRow
-      If _Pos >= _Rows.Count Then Return Nothing
-      _Pos += 1
-      Return _Rows(_Pos - 1)
+    Private Function Take() As Object
+      Return If(_Items.Count = 0, Nothing, CObj(_Items.Dequeue))
     End Function
+
+    Public Function NextRow() As IRow Implements ICursor.NextRow
+      Return CType(Take(), IRow)
+    End Function
+
+    Public Function [Next]() As IDataset Implements IEnumDataset.Next
+      Return CType(Take(), IDataset)
+    End Function
+
+  End Class
+
+  ' A dataset of a workspace, by its name.
+  Public MustInherit Class Dataset
+    Implements IDataset
+
+    Private ReadOnly _Name As String
+    Friend Workspace As Workspace = Nothing
+
+    Friend Sub New(ByVal Name As String)
+      _Name = Name
+    End Sub
+
+    Public ReadOnly Property BrowseName As String Implements IDataset.BrowseName
+      Get
+        Return _Name
+      End Get
+    End Property
+
+    Public Function CanDelete() As Boolean Implements IDataset.CanDelete
+      Return Workspace IsNot Nothing
+    End Function
+
+    Public Overridable Sub Delete() Implements IDataset.Delete
+      Workspace.Remove(Me)
+      Workspace = Nothing
+    End Sub
 
   End Class
 
   ' A table in memory; a table of a workspace is also its dataset.
   Public Class Table
-    Implements ITable, IDataset
+    Inherits Dataset
+    Implements ITable
 
     Private ReadOnly _Fields As New Fields
     Friend ReadOnly Rows As New List(Of Row)
     Private _NextOID As Integer = 1
-    Private ReadOnly _Name As String
-    Friend Workspace As Workspace = Nothing
 
     Private Shared ReadOnly Clause As New Regex("\G\s*""([^""]+)""\s*(=|<>|<=|>=|<|>)\s*(?:'((?:[^']|'')*)'|(-?\d+(?:\.\d+)?))\s*(AND\s+|$)", RegexOptions.IgnoreCase)
 
     Friend Sub New(ByVal Name As String, ByVal Flds As IFields)
-      _Name = Name
+      MyBase.New(Name)
       For I As Integer = 0 To Flds.FieldCount - 1
         _Fields.AddField(Flds.Field(I))
       Next
@@ -274,7 +274,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Function
 
     Public Function Search(ByVal Filter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Search
-      Return New Cursor(Select_(Filter))
+      Return New Snapshot(Of Row)(Select_(Filter))
     End Function
 
     Public Function RowCount(ByVal Filter As IQueryFilter) As Integer Implements ITable.RowCount
@@ -315,23 +315,8 @@ Namespace ESRI.ArcGIS.Geodatabase
       End Select
     End Function
 
-    Public ReadOnly Property BrowseName As String Implements IDataset.BrowseName
-      Get
-        Return _Name
-      End Get
-    End Property
-
-    Public Function CanDelete() As Boolean Implements IDataset.CanDelete
-      Return Workspace IsNot Nothing
-    End Function
-
-    Public Sub Delete() Implements IDataset.Delete
-      Workspace.Remove(Me)
-      Workspace = Nothing
-    End Sub
-
     Friend Function Copy() As Table
-      Dim T As New Table(_Name, _Fields)
+      Dim T As New Table(BrowseName, _Fields)
       For Each R As Row In Rows
         Dim N As Row = CType(T.CreateRow, Row)
         N.Values.Clear()
@@ -365,24 +350,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
   End Class
 
-  Friend Class EnumDataset
-    Implements IEnumDataset
-
-    Private ReadOnly _List As List(Of IDataset)
-    Private _Pos As Integer = 0
-
-    Friend Sub New(ByVal List As List(Of IDataset))
-      _List = List
-    End Sub
-
-    Public Function [Next]() As IDataset Implements IEnumDataset.Next
-      If _Pos >= _List.Count Then Return Nothing
-      _Pos += 1
-      Return _List(_Pos - 1)
-    End Function
-
-  End Class
-
   ' A file geodatabase: a folder on disk, its tables in memory and its rasters also written into
   ' the folder as ESRI ASCII grids with their attribute tables as CSV.
   Public Class Workspace
@@ -398,7 +365,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     ' A snapshot, so that datasets can be deleted while it is walked.
     Public ReadOnly Property Datasets(ByVal Type As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
       Get
-        Return New EnumDataset(_Datasets.FindAll(Function(D) Type = esriDatasetType.esriDTAny Or (Type = esriDatasetType.esriDTTable) = (TypeOf D Is Table)))
+        Return New Snapshot(Of IDataset)(_Datasets.FindAll(Function(D) Type = esriDatasetType.esriDTAny Or (Type = esriDatasetType.esriDTTable) = (TypeOf D Is Table)))
       End Get
     End Property
 
@@ -408,11 +375,11 @@ Namespace ESRI.ArcGIS.Geodatabase
       Return T
     End Function
 
-    Friend Sub Add(ByVal DS As IDataset)
+    Friend Sub Add(ByVal DS As Dataset)
       If _Datasets.Exists(Function(D) String.Equals(D.BrowseName, DS.BrowseName, StringComparison.OrdinalIgnoreCase)) Then
         Throw New InvalidOperationException("The dataset already exists: " & DS.BrowseName)
       End If
-      If TypeOf DS Is Table Then CType(DS, Table).Workspace = Me
+      DS.Workspace = Me
       _Datasets.Add(DS)
     End Sub
 
