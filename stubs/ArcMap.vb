@@ -32,7 +32,6 @@ Namespace ArcMapStandIn
 
     <STAThread>
     Public Shared Function Main(ByVal Args() As String) As Integer
-      System.Windows.Forms.Application.EnableVisualStyles()
       _Application = New ArcMapApplication
       Try
         Dim Map As IMap = CType(_Application.Document, IMxDocument).FocusMap
