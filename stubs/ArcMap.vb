@@ -43,7 +43,7 @@ Namespace ArcMapStandIn
               RL.CreateFromRaster(New Raster(New RasterBand(Grid.ReadAsc(Arg), Nothing)))
               Map.AddLayer(RL)
             Case ".csv"
-              CType(Map, IStandaloneTableCollection).AddStandaloneTable(New StandaloneTable(Name, ReadCsv(Arg)))
+              CType(Map, IStandaloneTableCollection).AddStandaloneTable(New StandaloneTable(Name, ReadCsv(Arg, Name)))
           End Select
         Next
         For Each Arg As String In Args
@@ -67,7 +67,7 @@ Namespace ArcMapStandIn
     End Sub
 
     ' Columns are typed integer, double or text from their values, after an OID field.
-    Private Shared Function ReadCsv(ByVal FilePath As String) As Table
+    Private Shared Function ReadCsv(ByVal FilePath As String, ByVal Name As String) As Table
       Dim Lines As New List(Of String())
       Using P As New FileIO.TextFieldParser(FilePath)
         P.SetDelimiters(",")
@@ -88,7 +88,7 @@ Namespace ArcMapStandIn
         End If
         Flds.AddField(Field.Make(Lines(0)(C), T))
       Next
-      Dim Tbl As New Table(Path.GetFileNameWithoutExtension(FilePath), Flds)
+      Dim Tbl As New Table(Name, Flds)
       For Each L As String() In Lines.Skip(1)
         Dim R As IRow = Tbl.CreateRow
         For C As Integer = 0 To L.Length - 1

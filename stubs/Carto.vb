@@ -169,7 +169,7 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
 
     ' Makes the geodatabase folder; fails when it exists.
     Public Function Create(ByVal Path As String, ByVal Name As String, ByVal ConnectionProperties As Object, ByVal hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
-      Dim Folder As String = IO.Path.Combine(Path.Replace("\"c, IO.Path.DirectorySeparatorChar), Name)
+      Dim Folder As String = IO.Path.Combine(Path, Name)
       If Directory.Exists(Folder) Then Throw New IOException("The geodatabase already exists: " & Folder)
       Directory.CreateDirectory(Folder)
       Return New WorkspaceName(Folder)

@@ -170,10 +170,7 @@ Namespace ESRI.ArcGIS.GeoAnalyst
     Public Sub Execute() Implements IRasterModel.Execute
       Dim M As Match = Regex.Match(Script, "^\s*\[([^\]]+)\]\s*=(.*)$", RegexOptions.Singleline)
       If Not M.Success Then Throw New FormatException("Invalid script: " & Script)
-      Dim First As Raster = Nothing
-      For Each R As Raster In _Bound.Values
-        First = R : Exit For
-      Next
+      Dim First As Raster = _Bound.Values.FirstOrDefault
       Dim G As Grid = OutputGrid(First)
       _Inputs = New Dictionary(Of String, Double())(StringComparer.OrdinalIgnoreCase)
       For Each KV As KeyValuePair(Of String, Raster) In _Bound
