@@ -675,6 +675,7 @@ Public Class frmRandomLandscape
 
     Catch Ex As Exception
       LogError(Ex)
+      If (_MessageStreamWriter Is Nothing) = False Then _MessageStreamWriter.Close()
 
     End Try
 
@@ -713,17 +714,17 @@ Public Class frmRandomLandscape
   End Sub
 
   Private Sub CreateMask(ByVal ZoneValue As Object)
-    'ZoneValue should be an integer
+    'ZoneValue is a value of the zone field, text or integer
 
     Try
 
       CleanUpGDB({"Mask"}, True)
 
       Dim RS() As IRaster = {_ZoneR}
-      ' ZoneValue is concatenated into the Map Algebra text as it is, so it must print as a number
-      ' equal to the cell values of _ZoneR. Cells outside the zone become NoData. Mask is deleted
-      ' first so SaveAs can reuse the name.
-      Dim R As IRaster = ExecuteModel("[TempR] = Con([R1] == " & ZoneValue & ", 1)", RS, "TempR")
+      ' The Map Algebra compares the cells of _ZoneR with the VALUE of the zone's row in _VAT, so a
+      ' text zone works too. Cells outside the zone become NoData. Mask is deleted first so SaveAs
+      ' can reuse the name.
+      Dim R As IRaster = ExecuteModel("[TempR] = Con([R1] == " & GetZoneIntegerVal(CStr(ZoneValue)) & ", 1)", RS, "TempR")
       Dim OutS As ISaveAs = CType(R, ISaveAs)
       OutS.SaveAs("Mask", _WS, "GDB")
 

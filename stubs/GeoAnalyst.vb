@@ -101,7 +101,9 @@ Namespace ESRI.ArcGIS.GeoAnalyst
     Inherits RasterAnalysisEnvironment
     Implements IReclassOp
 
-    ' Each cell takes the field's value in its row of the value attribute table.
+    ' Each cell takes the field's value in its row of the value attribute table; a text field's
+    ' values are numbered 1, 2... in ordinal order instead. Unless the field is VALUE, the output's
+    ' attribute table carries it beside the values.
     Public Function Lookup(ByVal Input As IGeoDataset, ByVal FieldName As String) As IGeoDataset Implements IReclassOp.Lookup
       Dim R As Raster = CType(Input, Raster)
       If R.Band.Table Is Nothing Then R.Band.ComputeStatsAndHist()
@@ -109,16 +111,28 @@ Namespace ESRI.ArcGIS.GeoAnalyst
       Dim VI As Integer = T.Fields.FindField("VALUE")
       Dim FI As Integer = T.Fields.FindField(FieldName)
       If FI = -1 Then Throw New ArgumentException("Field not found: " & FieldName)
+      Dim Texts As List(Of String) = T.Rows.Select(Function(Rw) Rw.Value(FI)).OfType(Of String).Distinct.OrderBy(Function(S) S, StringComparer.Ordinal).ToList
       Dim Map As New Dictionary(Of Double, Double)
+      Dim FieldValues As New Dictionary(Of Double, Object)
       For Each Rw As Row In T.Rows
-        Map(CDbl(Rw.Value(VI))) = If(IsDBNull(Rw.Value(FI)), Double.NaN, CDbl(Rw.Value(FI)))
+        Dim V As Object = Rw.Value(FI)
+        Map(CDbl(Rw.Value(VI))) = If(IsDBNull(V), Double.NaN, If(TypeOf V Is String, Texts.IndexOf(CStr(V)) + 1, CDbl(V)))
+        FieldValues(Map(CDbl(Rw.Value(VI)))) = V
       Next
       Dim G As Grid = OutputGrid(R)
       Dim Cells() As Double = Sample(R, G)
       For I As Integer = 0 To Cells.Length - 1
         If Not Map.TryGetValue(Cells(I), G.Cells(I)) Then G.Cells(I) = Double.NaN
       Next
-      Return Finish(G, R)
+      Dim Out As Raster = Finish(G, R)
+      If Not String.Equals(FieldName, "VALUE", StringComparison.OrdinalIgnoreCase) Then
+        Out.Band.ComputeStatsAndHist()
+        Out.Band.Table.AddField(Field.Make(T.Fields.Field(FI).Name, T.Fields.Field(FI).Type))
+        For Each Rw As Row In Out.Band.Table.Rows
+          Rw.Value(Out.Band.Table.Fields.FieldCount - 1) = FieldValues(CDbl(Rw.Value(1)))
+        Next
+      End If
+      Return Out
     End Function
 
     ' Each cell takes OutField of the first row with From <= value <= To.

@@ -126,6 +126,40 @@ C,0
   End Sub
 
   <Fact>
+  Public Sub RunWithATextZoneFieldMasksEachZoneByItsValue()
+    Dim Files() As String = Data("zones.asc", Zones, "classes.csv", "Zone,Class
+b,A
+a,B
+")
+    Dim Dir As String = Path.GetDirectoryName(Files(0))
+    RunDialog(Files, Sub(F)
+                       ' A text field NAME in the raster's attribute table: zone 1 is "b", zones 2 and 3 are "a".
+                       Dim Band As IRasterBand = CType(CType(Map.Layer(0), IRasterLayer).Raster, IRasterBandCollection).Item(0)
+                       Band.ComputeStatsAndHist()
+                       Dim VAT As ITable = Band.AttributeTable
+                       VAT.AddField(New Field With {.Name = "NAME", .Type = esriFieldType.esriFieldTypeString})
+                       Dim Cur As ICursor = VAT.Search(Nothing, False)
+                       Dim R As IRow = Cur.NextRow
+                       Do Until R Is Nothing
+                         R.Value(VAT.Fields.FindField("NAME")) = If(CInt(R.Value(VAT.Fields.FindField("VALUE"))) = 1, "b", "a")
+                         R = Cur.NextRow
+                       Loop
+                       Run(F, Dir, "NAME", "Zone", "Class", "", 1)
+                       Assert.DoesNotContain("ERROR", Log(F))
+                       Dim Reclass = Rows(FormField(Of ITable)(F, "_ReclassT"))
+                       Dim C() As Double = Cells(Path.Combine(Dir, "RandomLandscape-1", "RandomLandscape.gdb", "RandomLandscape_1.asc"))
+                       For I As Integer = 0 To C.Length - 1
+                         If Double.IsNaN(ZoneCells(I)) Then
+                           Assert.True(Double.IsNaN(C(I)))
+                         Else
+                           Dim ID As Double = C(I)
+                           Assert.Equal(If(ZoneCells(I) = 1, "b", "a"), Reclass.First(Function(X) X("ID") = ID)("Zone"))
+                         End If
+                       Next
+                     End Sub)
+  End Sub
+
+  <Fact>
   Public Sub AFailingStepIsLoggedAndNoLandscapeIsMade()
     Dim Files() As String = Data("zones.asc", Zones, "classes.csv", "Zone,Class
 1,
