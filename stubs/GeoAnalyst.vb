@@ -116,8 +116,9 @@ Namespace ESRI.ArcGIS.GeoAnalyst
       Dim FieldValues As New Dictionary(Of Double, Object)
       For Each Rw As Row In T.Rows
         Dim V As Object = Rw.Value(FI)
-        Map(CDbl(Rw.Value(VI))) = If(IsDBNull(V), Double.NaN, If(TypeOf V Is String, Texts.IndexOf(CStr(V)) + 1, CDbl(V)))
-        FieldValues(Map(CDbl(Rw.Value(VI)))) = V
+        Dim Code As Double = If(IsDBNull(V), Double.NaN, If(TypeOf V Is String, Texts.IndexOf(CStr(V)) + 1, CDbl(V)))
+        Map(CDbl(Rw.Value(VI))) = Code
+        FieldValues(Code) = V
       Next
       Dim G As Grid = OutputGrid(R)
       Dim Cells() As Double = Sample(R, G)
@@ -127,9 +128,10 @@ Namespace ESRI.ArcGIS.GeoAnalyst
       Dim Out As Raster = Finish(G, R)
       If Not String.Equals(FieldName, "VALUE", StringComparison.OrdinalIgnoreCase) Then
         Out.Band.ComputeStatsAndHist()
-        Out.Band.Table.AddField(Field.Make(T.Fields.Field(FI).Name, T.Fields.Field(FI).Type))
-        For Each Rw As Row In Out.Band.Table.Rows
-          Rw.Value(Out.Band.Table.Fields.FieldCount - 1) = FieldValues(CDbl(Rw.Value(1)))
+        Dim OT As Table = Out.Band.Table
+        OT.AddField(Field.Make(T.Fields.Field(FI).Name, T.Fields.Field(FI).Type))
+        For Each Rw As Row In OT.Rows
+          Rw.Value(OT.Fields.FieldCount - 1) = FieldValues(CDbl(Rw.Value(OT.Fields.FindField("VALUE"))))
         Next
       End If
       Return Out
