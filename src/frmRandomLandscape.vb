@@ -1248,11 +1248,10 @@ Public Class frmRandomLandscape
       Dim Rw As IRow = Cur.NextRow
       Dim RangeFIdx As Integer = _ReclassT.Fields.FindField("Range_From")
       Dim RangeTIdx As Integer = _ReclassT.Fields.FindField("Range_To")
-      ' ToIdx points at the FromVal field and FromIdx at ToVal. Range values lie between -1 and 0
-      ' and the factor is negative, so the scaled Range_To is the smaller number and lands in
-      ' FromVal. Swapping either index would give every interval a From above its To.
-      Dim ToIdx As Integer = _ReclassT.Fields.FindField("FromVal")
-      Dim FromIdx As Integer = _ReclassT.Fields.FindField("ToVal")
+      ' Range values lie between -1 and 0 and the factor is negative, so the scaled Range_To is
+      ' the smaller number and goes into FromVal, and the scaled Range_From into ToVal.
+      Dim FromIdx As Integer = _ReclassT.Fields.FindField("FromVal")
+      Dim ToIdx As Integer = _ReclassT.Fields.FindField("ToVal")
 
       Do While Rw Is Nothing = False
         Dim RF As Double = CDbl(Rw.Value(RangeFIdx))
@@ -1262,8 +1261,8 @@ Public Class frmRandomLandscape
         ' 25,000,000. The factor must match the 100,000,000 that CreateRandomRaster uses.
         Dim NRF As Long = CLng(RF * -100000000)
         Dim NRT As Long = CLng(RT * -100000000)
-        Rw.Value(ToIdx) = NRT
-        Rw.Value(FromIdx) = NRF
+        Rw.Value(FromIdx) = NRT
+        Rw.Value(ToIdx) = NRF
         Rw.Store()
         Rw = Cur.NextRow()
       Loop
