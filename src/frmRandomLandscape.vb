@@ -347,7 +347,7 @@ Public Class frmRandomLandscape
 
   End Sub
 
-  Private Sub tbxOutput_TextChanged(sender As Object, e As EventArgs) Handles tbxDir.TextChanged
+  Private Sub tbxDir_TextChanged(sender As Object, e As EventArgs) Handles tbxDir.TextChanged
 
     Try
 
