@@ -1707,14 +1707,12 @@ Public Class frmRandomLandscape
       FldE.Name = "OID"
       FldE.Type = esriFieldType.esriFieldTypeOID
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       Fld = New Field
       FldE = CType(Fld, IFieldEdit)
       FldE.Name = "ID"
       FldE.Type = esriFieldType.esriFieldTypeInteger
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       If cboRasterZoneField.Text <> "" Then
         Fld = New Field
@@ -1723,7 +1721,6 @@ Public Class frmRandomLandscape
         FldE.Type = esriFieldType.esriFieldTypeString
         FldE.Length = 255
         FldsE.AddField(Fld)
-        Flds = FldsE
       End If
 
       Fld = New Field
@@ -1732,7 +1729,6 @@ Public Class frmRandomLandscape
       FldE.Type = esriFieldType.esriFieldTypeString
       FldE.Length = 255
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       If cboTableWeightField.Text <> "" Then
         Fld = New Field
@@ -1741,7 +1737,6 @@ Public Class frmRandomLandscape
         FldE.Type = esriFieldType.esriFieldTypeDouble
         FldE.Length = 255
         FldsE.AddField(Fld)
-        Flds = FldsE
       End If
 
       '  Max and min
@@ -1750,14 +1745,12 @@ Public Class frmRandomLandscape
       FldE.Name = "Range_From"
       FldE.Type = esriFieldType.esriFieldTypeDouble
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       Fld = New Field
       FldE = CType(Fld, IFieldEdit)
       FldE.Name = "Range_To"
       FldE.Type = esriFieldType.esriFieldTypeDouble
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       Dim CLSID As ESRI.ArcGIS.esriSystem.UID = New ESRI.ArcGIS.esriSystem.UID
       CLSID.Value = "esriGeoDatabase.Object"
@@ -1792,14 +1785,12 @@ Public Class frmRandomLandscape
       FldE.Name = "OID"
       FldE.Type = esriFieldType.esriFieldTypeOID
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       Fld = New Field
       FldE = CType(Fld, IFieldEdit)
       FldE.Name = "ID"
       FldE.Type = esriFieldType.esriFieldTypeInteger
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       If cboRasterZoneField.Text <> "" Then
         Fld = New Field
@@ -1808,7 +1799,6 @@ Public Class frmRandomLandscape
         FldE.Type = esriFieldType.esriFieldTypeString
         FldE.Length = 255
         FldsE.AddField(Fld)
-        Flds = FldsE
       End If
 
       Fld = New Field
@@ -1817,7 +1807,6 @@ Public Class frmRandomLandscape
       FldE.Type = esriFieldType.esriFieldTypeString
       FldE.Length = 255
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       '  Max and min
       Fld = New Field
@@ -1825,14 +1814,12 @@ Public Class frmRandomLandscape
       FldE.Name = "FromVal"
       FldE.Type = esriFieldType.esriFieldTypeInteger
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       Fld = New Field
       FldE = CType(Fld, IFieldEdit)
       FldE.Name = "ToVal"
       FldE.Type = esriFieldType.esriFieldTypeInteger
       FldsE.AddField(Fld)
-      Flds = FldsE
 
       Dim CLSID As ESRI.ArcGIS.esriSystem.UID = New ESRI.ArcGIS.esriSystem.UID
       CLSID.Value = "esriGeoDatabase.Object"
