@@ -529,7 +529,6 @@ Public Class frmRandomLandscape
 
     Try
 
-      Dim Rnd As IRaster = Nothing
       Dim OutS As ISaveAs = Nothing
       Dim OutRD As IRasterDataset = Nothing
       Dim Cntr As Integer = 0
@@ -582,8 +581,6 @@ Public Class frmRandomLandscape
 
       AddMsg("Creating geodatabase: " & RnDir & "\RandomLandscape.gdb", True, True)
       _WS = CreateGeoDBWorkspace(RnDir, "RandomLandscape")
-
-      Dim NewZoneName As String = ""
 
       If cboRasterZoneField.Text <> "" Then
         'Creating zone raster
@@ -1191,7 +1188,6 @@ Public Class frmRandomLandscape
         Dim VFld As IField = _VAT.Fields.Field(I)
         Dim ZoneS As SortedList = UniqueValuesTable(_VAT, cboRasterZoneField.Text)
         Dim ZCntr As Integer = 0
-        Dim Cntr As Integer = 0
         If ZoneS.Count > 0 Then
           For ZCntr = 0 To ZoneS.Count - 1
             Dim ZoneValue As Object = ZoneS.GetByIndex(ZCntr)
