@@ -470,8 +470,7 @@ Public Class frmRandomLandscape
     Try
 
       Dim RBC As IRasterBandCollection = CType(R, IRasterBandCollection)
-      Dim RB As IRasterBand = RBC.Item(0)
-      Return RB
+      Return RBC.Item(0)
 
     Catch Ex As Exception
       LogError(Ex)
